@@ -32,7 +32,7 @@ Public Class ProductosNoMonitoreados
             End If
             losGrupos += " />" & producto.NomProducto & "</label></div></div>"
         Next
-        Productos.InnerHtml = losGrupos
+        Me.Productos.InnerHtml = losGrupos
     End Sub
     Protected Sub GuardaPNM_Click(sender As Object, e As EventArgs) Handles GuardaPNM.Click
         Dim Productos As String = Me.Request.Form("Productos")
