@@ -1,0 +1,1 @@
+<%@ WebService Language="vb" CodeBehind="ComanderaWeb.asmx.vb" Class="ComanderaWeb.Funciones" %>
