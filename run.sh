@@ -22,7 +22,10 @@ nginx -p "$ROOT/.run/" -c "$ROOT/conf/nginx.conf" -g 'daemon off;' > .run/nginx.
 for i in $(seq 1 60); do curl -s -o /dev/null http://127.0.0.1:8080/WebForm1.aspx && break; sleep 1; done
 
 if [ "${1:-}" = test ]; then
-    mono "$HOME/.nuget/packages/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe" tests/bin/ComanderaWeb.Tests.dll -parallel none
+    mono "${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe" tests/bin/ComanderaWeb.Tests.dll -parallel none | tee .run/tests.log || true
+    read -r total errors failed < <(grep -o 'Total: [0-9]*, Errors: [0-9]*, Failed: [0-9]*' .run/tests.log | tr -cd '0-9 \n' | tr -s ' ')
+    echo "$((total - errors - failed)) passed, $((errors + failed)) failed"
+    [ "$total" -gt 0 ] && [ "$((errors + failed))" -eq 0 ]
 else
     echo "Comandera: http://127.0.0.1:8080/Ingreso.aspx (Ctrl+C stops it)"
     wait
