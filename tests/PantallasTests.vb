@@ -67,8 +67,7 @@ Public Class PantallasTests
         b.Abre("Configuracion.aspx")
         b.Envia("configuracionesTipo", nombre, "leerConfiguracionTipo", "Cargar")
         Assert.Equal("888", Consulta("SELECT Valor FROM Comanderas_Configuracion WHERE Maquina = @p0 AND IdParametro = 3", b.Id))
-        Assert.Contains("name=""tiempoRojo"" id=""tiempoRojo""", b.Html.Replace("value=""888"" ", ""))
-        Assert.Contains("value=""888""", b.Html)
+        Assert.Contains("value=""888"" name=""tiempoRojo""", b.Html)
     End Sub
 
     <Fact>

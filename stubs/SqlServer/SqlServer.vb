@@ -136,10 +136,9 @@ Module SqlServer
         Dim tipo As Integer = b(p)
         p += 1
         Select Case tipo
-            Case &HE7, &HA7, &HEF, &HAF, &HA5, &HAD
+            Case &HE7, &HA7, &HEF, &HAF
                 Dim maximo As Integer = BitConverter.ToUInt16(b, p)
-                p += 2
-                If tipo <> &HA5 AndAlso tipo <> &HAD Then p += 5
+                p += 7
                 Dim datos As Byte()
                 If maximo = &HFFFF Then
                     Dim total As Long = BitConverter.ToInt64(b, p)
@@ -163,34 +162,7 @@ Module SqlServer
                     p += n
                 End If
                 If tipo = &HE7 OrElse tipo = &HEF Then Return Encoding.Unicode.GetString(datos)
-                If tipo = &HA7 OrElse tipo = &HAF Then Return Encoding.GetEncoding(1252).GetString(datos)
-                Return datos
-            Case &H6A, &H6C
-                p += 2
-                Dim escala As Integer = b(p)
-                p += 1
-                Dim n As Integer = b(p)
-                p += 1
-                If n = 0 Then Return DBNull.Value
-                Dim magnitud As Decimal = 0
-                For i As Integer = n - 1 To 1 Step -1
-                    magnitud = magnitud * 256 + b(p + i)
-                Next
-                Dim signo As Integer = If(b(p) = 1, 1, -1)
-                p += n
-                Return CDbl(signo * magnitud / CDec(Math.Pow(10, escala)))
-            Case &H2A
-                Dim escala As Integer = b(p)
-                Dim n As Integer = b(p + 1)
-                p += 2
-                If n = 0 Then Return DBNull.Value
-                Dim tiempo As Long = 0
-                For i As Integer = n - 4 To 0 Step -1
-                    tiempo = tiempo * 256 + b(p + i)
-                Next
-                Dim dias As Integer = b(p + n - 3) Or (CInt(b(p + n - 2)) << 8) Or (CInt(b(p + n - 1)) << 16)
-                p += n
-                Return Texto(New DateTime(1, 1, 1).AddDays(dias).AddTicks(CLng(tiempo * Math.Pow(10, 7 - escala))))
+                Return Encoding.GetEncoding(1252).GetString(datos)
             Case Else
                 ' INTN, BITN, FLTN, DATETIMEN: max length 1, then a 1-byte length and the value.
                 p += 1
@@ -551,7 +523,6 @@ Module SqlServer
                 Case "hh", "hour" : Return CLng((Trunca(b, TimeSpan.TicksPerHour) - Trunca(a, TimeSpan.TicksPerHour)).TotalHours)
                 Case "mi", "n", "minute" : Return CLng((Trunca(b, TimeSpan.TicksPerMinute) - Trunca(a, TimeSpan.TicksPerMinute)).TotalMinutes)
                 Case "ss", "s", "second" : Return CLng((Trunca(b, TimeSpan.TicksPerSecond) - Trunca(a, TimeSpan.TicksPerSecond)).TotalSeconds)
-                Case "dd", "d", "day" : Return CLng((b.Date - a.Date).TotalDays)
             End Select
             Throw New Exception("DATEDIFF does not recognize the date part " & args(0).ToString())
         End Function
