@@ -61,7 +61,7 @@ Public Class ComandasDeUnaMesa
 
     ''' <summary>
     ''' Builds the column markup for one table's orders plus the auto-reload script. If reading
-    ''' fails, the markup built before the exception is returned.
+    ''' fails, the markup built before the exception is returned, followed by the error.
     ''' </summary>
     Private Function LeeComandasDeMesa(idMesa As Integer)
         Dim resultado = ""
@@ -200,12 +200,12 @@ Public Class ComandasDeUnaMesa
 
                             End Try
 
-                            ' Closes the previous order's course table and block before the new
-                            ' header is started.
+                            ' Closes the previous order's course table and block, if there is one,
+                            ' before the new header is started.
                             If tablaDeUnTiempo.Length > 0 Then
                                 tablaDeUnTiempo &= "</table>"
                             End If
-                            cols.Add(encabezadoComanda & tablaDeUnTiempo & "</div>")
+                            If encabezadoComanda.Length > 0 Then cols.Add(encabezadoComanda & tablaDeUnTiempo & "</div>")
                             tablaDeUnTiempo = ""
 
 
@@ -263,8 +263,8 @@ Public Class ComandasDeUnaMesa
                             tiempo = reader("Tiempo")
                         End If
 
-                        ' Course headings and the opening table tag are written only when
-                        ' parametros(15) is 1 and the course changes.
+                        ' Course headings are written only when parametros(15) is 1 and the
+                        ' course changes; otherwise the order's first item opens its table.
                         If tiempoActual <> tiempo And parametros(15) = 1 Then
 
                             tiempoActual = reader("Tiempo")
@@ -274,6 +274,8 @@ Public Class ComandasDeUnaMesa
 
                             tablaDeUnTiempo &= "<h4 class=""tiempo"">Tiempo " & tiempoActual & "</h4><table class=""table"">"
 
+                        ElseIf tablaDeUnTiempo.Length = 0 Then
+                            tablaDeUnTiempo = "<table class=""table"">"
                         End If
 
                         estiloComandaServida = ""
@@ -300,9 +302,9 @@ Public Class ComandasDeUnaMesa
 
                     End While
                     ' The last order is never closed inside the loop, so its table and block are
-                    ' flushed here.
+                    ' flushed here, when a row was read.
                     tablaDeUnTiempo &= "</table>"
-                    cols.Add(encabezadoComanda & tablaDeUnTiempo & "</div>")
+                    If hayComandas Then cols.Add(encabezadoComanda & tablaDeUnTiempo & "</div>")
 
                     ' With "1", every order gets its own grid cell. Otherwise orders are dealt
                     ' round-robin into columnasEn stacked columns.
@@ -350,7 +352,7 @@ Public Class ComandasDeUnaMesa
 
                 End Using
             Catch ex As Exception
-                Console.WriteLine(ex.Message)
+                estiloComandas &= "<p class=""text-danger"">Error al leer las comandas: " & Server.HtmlEncode(ex.Message) & "</p>"
             Finally
                 ' Runs on success or failure, so the connection is not left open when the reader
                 ' throws.

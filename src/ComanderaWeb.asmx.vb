@@ -67,9 +67,9 @@ Public Class Funciones
                         cmd.CommandText = "UPDATE Comandas SET Servida = '" & Now.ToString("yyyy-MM-dd HH:mm:ss") & "', QueHizo = CASE WHEN QueHizo = 0 THEN 6 ELSE QueHizo END WHERE IdComanda IN (" & String.Join(",", idsValidos) & ") "
                         cmd2 = "IF ((SELECT COUNT(*) FROM Comandas WHERE IdMesa = " & idMesa & " AND NumComanda = " & numeroDeComanda & " AND Servida IS NULL) = 0) INSERT Comanderas_ComandasTerminadas VALUES(" & idMesa & "," & numeroDeComanda & ", GETDATE())"
 
-                        For ind As Integer = 0 To txt.Length - 1
-                            If (txt(ind) <> "") Then
-                                qrComandasListas.InsertQueryPorIdComanda(CInt(txt(ind)))
+                        For ind As Integer = 0 To idsValidos.Count - 1
+                            If (idsValidos(ind) <> "") Then
+                                qrComandasListas.InsertQueryPorIdComanda(CInt(idsValidos(ind)))
                             End If
                         Next
                     Else

@@ -59,6 +59,7 @@ Public Class Comanderas
             Dim conn As New SqlClient.SqlConnection(My.Settings.InfocajaConnectionString)
             Dim comm As New SqlClient.SqlCommand
             Dim Sqlrd As SqlClient.SqlDataReader = Nothing
+            Dim fallo As Boolean = False
             comm.Connection = conn
             ' AVG over the integer DATEDIFF result is itself an integer, and DATEDIFF counts
             ' minute boundaries crossed. Both figures are therefore whole minutes.
@@ -86,6 +87,7 @@ Public Class Comanderas
                 End If
 
             Catch ex As Exception
+                fallo = True
                 promedioLbl.Text = "?"
                 maximoLbl.Text = "?"
                 promedioLbl.ToolTip = "Error al calcular tiempos: " & ex.Message
@@ -95,9 +97,9 @@ Public Class Comanderas
 
             End Try
 
-            ' A "?" is set only by the Catch block. Colouring is skipped so the error text stays
-            ' visible.
-            If maximoLbl.Text = "?" Or promedioLbl.Text = "?" Then
+            ' When this request's query failed, colouring is skipped so the "?" and the error text
+            ' stay visible.
+            If fallo Then
 
 
             Else

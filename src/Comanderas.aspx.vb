@@ -60,6 +60,8 @@ Public Class ComanderaClass
             cmd.ExecuteNonQuery()
         Catch ex As Exception
 
+        Finally
+            conn.Close()
         End Try
 
     End Sub
@@ -92,6 +94,8 @@ Public Class ComanderaClass
 
                 Catch ex As Exception
 
+                Finally
+                    If reader IsNot Nothing Then reader.Close()
                 End Try
             End If
             Dim s As Double = 0.0

@@ -227,7 +227,7 @@ Public Class Configuracion
         If Request.Form("configuracionesTipo") IsNot Nothing Then
             nombreConfiguracionTipo = Request.Form("configuracionesTipo")
         End If
-        If nombreConfiguracionTipo.Length = 0 Then
+        If nombreConfiguracionTipo.Trim.Length = 0 Then
             TraeConfiguracionesTipo()
             Exit Sub
         End If

@@ -6,12 +6,6 @@ Public Class _Default
 
     Dim WBUUID As String = ""
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        If Request.QueryString("Servidor") IsNot Nothing Then
-            My.Settings("Servidor") = Request.QueryString("Servidor")
-            My.Settings("CyravanConnectionString") = My.Settings("CyravanConnectionString").replace(".\SQLExpress", Request.QueryString("Servidor"))
-            My.Settings.Save()
-        End If
-
         Dim cc As New ComanderaClass
 
         If Request.Cookies("WBUUID") IsNot Nothing Then WBUUID = Request.Cookies("WBUUID").Value
@@ -19,6 +13,12 @@ Public Class _Default
         If cc.ChecaSeguridadEmpleado.GetUpperBound(0) <= 100 Then Response.Redirect("Ingreso.aspx")
 
         If WBUUID.Length = 0 Then Response.Redirect("Ingreso.aspx")
+
+        If Request.QueryString("Servidor") IsNot Nothing Then
+            My.Settings("Servidor") = Request.QueryString("Servidor")
+            My.Settings("CyravanConnectionString") = My.Settings("CyravanConnectionString").replace(".\SQLExpress", Request.QueryString("Servidor"))
+            My.Settings.Save()
+        End If
 
         Dim arrVariables(5000) As Integer
 
@@ -170,12 +170,12 @@ Public Class _Default
                         While dr2.Read
                             AltoComandas &= "<div class=""text-center col-sm-12 col-md-4 col-lg-" & Columnas & """>
                                                 <div class=""unaviso"" idaviso=""" & dr2("IdAvisoKDS") & """>
-                                                <h4>" & dr2("Mensaje") & "</h4><p>Leído a las: " & Now.ToLongTimeString & "</div></div>"
+                                                <h4>" & Server.HtmlEncode(dr2("Mensaje").ToString()) & "</h4><p>Leído a las: " & Now.ToLongTimeString & "</div></div>"
                         End While
                     End If
                     dr2.Close()
                 Catch ex As Exception
-
+                    If dr2 IsNot Nothing Then dr2.Close()
                 End Try
 
                 If AltoComandas.Length > 0 Then AltoComandas = "<div class=""row"" style=""padding-left: 15px; padding-right: 15px;"">" & AltoComandas & "</div>"
@@ -269,11 +269,11 @@ Public Class _Default
 
                         queDiceBot &= "<div comandaTerminada=""" & GuardaTerminada & """ idmesa=""" & dr1("IdMesa") & """ numComanda=""" & dr1("NumComanda") & """ class=""encabezado"">"
                         If Parametros(27) = "1" Then
-                            queDiceBot &= "<p class=""" & Alerta & """>M:" & dr1("Mesa") & "," & Left(dr1("Empleado").ToString, 15) & "," & (TiempoActual / 60).ToString("##") & "m</p>"
+                            queDiceBot &= "<p class=""" & Alerta & """>M:" & Server.HtmlEncode(dr1("Mesa").ToString()) & "," & Server.HtmlEncode(Left(dr1("Empleado").ToString, 15)) & "," & (TiempoActual / 60).ToString("##") & "m</p>"
                         Else
 
                             If Parametros(12) = "1" Then
-                                queDiceBot &= "<h3>Mesa " & dr1("Mesa") & "</h3>"
+                                queDiceBot &= "<h3>Mesa " & Server.HtmlEncode(dr1("Mesa").ToString()) & "</h3>"
                             End If
 
                             If Parametros(13) = "1" Then
@@ -281,7 +281,7 @@ Public Class _Default
                             End If
 
                             If Parametros(14) = "1" Then
-                                queDiceBot &= "<h4>" & dr1("Empleado") & "</h4>"
+                                queDiceBot &= "<h4>" & Server.HtmlEncode(dr1("Empleado").ToString()) & "</h4>"
                             End If
 
                             queDiceBot &= "<h4>" & CDate(dr1("Enviada")).ToString("MMMM dd") & " " & CDate(dr1("Enviada")).ToString("HH:mm") & "</h4>"
@@ -321,6 +321,8 @@ Public Class _Default
                             cuentaProd = CInt(dr1("Tiempo"))
                             If queDiceTop.Length > 0 Then queDiceTop &= "</table>"
                             queDiceTop &= "<h4 class=""tiempo"">Tiempo " & cuentaProd & "</h4><table class=""table"">"
+                        ElseIf queDiceTop.Length = 0 Then
+                            queDiceTop = "<table class=""table"">"
                         End If
 
                         TiempoTransc = ""
@@ -332,13 +334,13 @@ Public Class _Default
 
                         If Not IsDBNull(dr1("Modificadores")) Then
                             If Not String.IsNullOrEmpty(dr1("Modificadores")) Then
-                                qvModificadores &= dr1("Modificadores")
+                                qvModificadores &= Server.HtmlEncode(dr1("Modificadores").ToString())
                                 qvModificadores = Replace(qvModificadores, vbCrLf, "<br>")
                             End If
                         End If
 
                         queDiceTop &= "<tr class=""" & TiempoTransc & """><td>" & dr1("Cantidad") & "</td>" &
-                                                "<td idComanda=""" & dr1("IdComanda") & """>" & dr1("NomProducto")
+                                                "<td idComanda=""" & dr1("IdComanda") & """>" & Server.HtmlEncode(dr1("NomProducto").ToString())
 
                         If qvModificadores.Length > 0 Then queDiceTop &= "<br>" + qvModificadores
 
@@ -415,7 +417,7 @@ setInterval(function() { location.reload(); }, " & minEnVerde * 1000 & ");
             End Using
 
         Catch ex As Exception
-            Console.WriteLine(ex.Message)
+            AltoComandas &= "<p class=""text-danger"">Error al leer las comandas: " & Server.HtmlEncode(ex.Message) & "</p>"
         Finally
             If NuevaCnx.State = ConnectionState.Open Then
                 NuevaCnx.Close()

@@ -78,6 +78,7 @@ Public Class Ingreso
             End If
             sqlLector.Close()
         Catch ex As Exception
+            sqlLector.Close()
         End Try
 
 
@@ -134,16 +135,16 @@ Public Class Ingreso
         Dim elPortal As String = "http://www.portal.example/IIS/ComanderaWeb/Version.xml"
         If (My.Computer.Network.IsAvailable) Then
             Try
-                Dim reader As XmlReader
-                reader = XmlReader.Create(elPortal)
-                While reader.Read()
-                    If reader.IsStartElement AndAlso Not reader.IsEmptyElement Then
-                        reader.Read() 'Lee al texto dentro de la etiqueta
-                        reader.IsStartElement()
-                        versionPortal = reader.ReadString()
-                        versionPortal = versionPortal.Trim()
-                    End If
-                End While
+                Using reader As XmlReader = XmlReader.Create(elPortal)
+                    While reader.Read()
+                        If reader.IsStartElement AndAlso Not reader.IsEmptyElement Then
+                            reader.Read() 'Lee al texto dentro de la etiqueta
+                            reader.IsStartElement()
+                            versionPortal = reader.ReadString()
+                            versionPortal = versionPortal.Trim()
+                        End If
+                    End While
+                End Using
             Catch ex As Exception
             End Try
         End If

@@ -16,7 +16,7 @@ Public Class ProductosNoMonitoreados
         Dim losGrupos As String = ""
         Dim elFiltroDeGrupos As String = "<option value=""0"">Todos</option>"
         For Each grupo As ComanderaDataSet.GrupoProductosRow In grupos
-            elFiltroDeGrupos += "<option value=""" & CInt(grupo.IdGrupo) & """>" & grupo.NomGrupo & "</option>"
+            elFiltroDeGrupos += "<option value=""" & CInt(grupo.IdGrupo) & """>" & Server.HtmlEncode(grupo.NomGrupo) & "</option>"
         Next
         FiltraGrupos.InnerHtml = "<select id=""elGrupo"" class=""form-control"">" & elFiltroDeGrupos & "</select>"
 
@@ -30,12 +30,12 @@ Public Class ProductosNoMonitoreados
             If (producto.OrdenEnPantalla = 1) Then
                 losGrupos += " checked "
             End If
-            losGrupos += " />" & producto.NomProducto & "</label></div></div>"
+            losGrupos += " />" & Server.HtmlEncode(producto.NomProducto) & "</label></div></div>"
         Next
         Me.Productos.InnerHtml = losGrupos
     End Sub
     Protected Sub GuardaPNM_Click(sender As Object, e As EventArgs) Handles GuardaPNM.Click
-        Dim Productos As String = Me.Request.Form("Productos")
+        Dim Productos As String = If(Me.Request.Form("Productos"), "")
         Dim cn As New SqlConnection(My.Settings.InfocajaConnectionString)
         Dim cmd As New SqlCommand
         cmd.CommandText = ""
@@ -49,6 +49,8 @@ Public Class ProductosNoMonitoreados
             End If
         Next
         resultado.InnerHtml = "<p class=""text-success"">Productos actualizados correctamente !!!</p>"
+        ' With no product checked the list is emptied: the INSERT selects no row.
+        If (cmd.CommandText.Length() = 0) Then cmd.CommandText = "SELECT IdProducto FROM Productos WHERE 1 = 0"
         If (cmd.CommandText.Length() > 0) Then
             cmd.CommandText = "DELETE Comanderas_ProductosNoMonitoreados; INSERT Comanderas_ProductosNoMonitoreados " & cmd.CommandText
             Try

@@ -47,16 +47,20 @@ Public Class ComanderaTests
     Public Sub Comandera_MuestraLaComandaConSuEncabezadoYSusProductosPorTiempo()
         Dim mesa As Integer = NuevaMesa(2)
         Dim num As Integer = NuevaComanda(mesa, 2, 1, 1, 4)
-        Consulta("UPDATE Comandas SET Modificadores = @p0, NumCheque = 77 WHERE IdComanda = @p1", "Sin cebolla" & vbCrLf & "Extra salsa", num + 1)
+        Consulta("UPDATE Comandas SET Modificadores = @p0, NumCheque = 77 WHERE IdComanda = @p1", "Sin cebolla" & vbCrLf & "Extra <salsa>", num + 1)
         Consulta("UPDATE Comandas SET Tiempo = 2, Servida = @p0 WHERE IdComanda = @p1", Now, num + 2)
         Dim p As Pantalla = PantallaDe("comandera", mesa)
         Assert.Equal("unaComanda", p.ClaseDeComanda(num))
-        For Each texto As String In {"<h3>Mesa T" & mesa & "</h3>", "<h3>Comanda No. " & num & "</h3>", "<h4>Ana López</h4>", "Lleva 2 min(s)", "Cheque no. 77", "*** Pagada ***",
-                                     "<h4 class=""tiempo"">Tiempo 1</h4>", "Tacos al pastor<br>Sin cebolla<br>Extra salsa", "<h4 class=""tiempo"">Tiempo 2</h4>",
+        For Each texto As String In {"<h3>Mesa T" & mesa & "</h3>", "<h3>Comanda No. " & num & "</h3>", "<h4>Ana L&#243;pez</h4>", "Lleva 2 min(s)", "Cheque no. 77", "*** Pagada ***",
+                                     "<h4 class=""tiempo"">Tiempo 1</h4>", "Tacos al pastor<br>Sin cebolla<br>Extra &lt;salsa&gt;", "<h4 class=""tiempo"">Tiempo 2</h4>",
                                      "<tr class=""servido""><td>1</td><td idComanda=""" & (num + 2) & """>Flan", ".servido td { background-color: #FFFFFF; color: #008000; font-size: 14px; }",
                                      "location.reload(); }, 15000);", "var cuantoFalta = 15;"}
             Assert.Contains(texto, p.Html)
         Next
+        Configura(p, 15, "0")
+        p.Abre("Default.aspx")
+        Assert.DoesNotContain("<h4 class=""tiempo"">", p.Html)
+        Assert.Contains("<table class=""table""><tr class=""""><td>1</td><td idComanda=""" & (num + 1) & """>Tacos al pastor", p.Html)
     End Sub
 
     <Fact>
@@ -100,6 +104,9 @@ Public Class ComanderaTests
         Dim mesa As Integer = NuevaMesa()
         Dim num As Integer = NuevaComanda(mesa, 1, 1, 1)
         Dim p As Pantalla = PantallaDe("servidor", mesa)
+        Dim sinSesion As New Pantalla("servidor-sinsesion")
+        sinSesion.PonCookie()
+        sinSesion.Abre("Default.aspx?Servidor=otro")
         p.Abre("Default.aspx?Servidor=127.0.0.1")
         p.Abre("Default.aspx")
         Assert.NotNull(p.ClaseDeComanda(num))
@@ -183,9 +190,9 @@ Public Class ComanderaTests
     Public Sub Actualiza_Aviso_LoMarcaLeido()
         Dim mesa As Integer = NuevaMesa()
         Dim aviso As Integer = Nuevo()
-        Consulta("INSERT INTO AvisosAKDS VALUES (@p0, 'Falta la salsa', NULL)", aviso)
+        Consulta("INSERT INTO AvisosAKDS VALUES (@p0, 'Falta la <salsa>', NULL)", aviso)
         Dim p As Pantalla = PantallaDe("aviso", mesa, 26, "1")
-        Assert.Matches("idaviso=""" & aviso & """>\s*<h4>Falta la salsa</h4>", p.Html)
+        Assert.Matches("idaviso=""" & aviso & """>\s*<h4>Falta la &lt;salsa&gt;</h4>", p.Html)
         p.Actualiza(aviso, "Aviso", 0, 0)
         Assert.IsType(Of DateTime)(Consulta("SELECT Leido FROM AvisosAKDS WHERE IdAvisoKDS = @p0", aviso))
         p.Abre("Default.aspx")

@@ -1,9 +1,11 @@
+Imports System.Text.RegularExpressions
+
 ''' <summary>Jobs 8-11 and 14: one table's orders, the screen's configuration and its templates, products not monitored, WebForm1.</summary>
 Public Class PantallasTests
 
     <Fact>
     Public Sub ComandasDeUnaMesa_ListaLasMesasAbiertasYMuestraLasComandasDeLaElegida()
-        Dim mesa As Integer = NuevaMesa()
+        Dim mesa As Integer = NuevaMesa(), vacia As Integer = NuevaMesa()
         Dim num As Integer = NuevaComanda(mesa, 9, 1, 1, 4)
         Consulta("UPDATE Comandas SET Servida = @p0 WHERE IdComanda = @p1", Now.AddMinutes(-2), num + 2)
         Dim p As Pantalla = PantallaDe("unamesa", mesa)
@@ -15,9 +17,19 @@ Public Class PantallasTests
         For Each texto As String In {"<h3>Comanda No. " & num & "</h3>", "Lleva 9 min(s)", "idComanda=""" & (num + 1) & """>Tacos al pastor", "<tr class=""servido""><td>1</td><td idComanda=""" & (num + 2) & """>Flan"}
             Assert.Contains(texto, p.Html)
         Next
+        Assert.Equal(1, Regex.Matches(p.Html, "col-md-4 col-lg-3""><").Count)
         Consulta("UPDATE Comandas SET Servida = @p0 WHERE IdComanda = @p1", Now.AddMinutes(-1), num + 1)
         p.Envia("__EVENTTARGET", "ctl00$Contenido$MesasList", "ctl00$Contenido$MesasList", CStr(mesa))
         Assert.Contains("Tardó 8 min(s)", p.Html)
+        p.Envia("__EVENTTARGET", "ctl00$Contenido$MesasList", "ctl00$Contenido$MesasList", CStr(vacia))
+        Assert.Equal(0, Regex.Matches(p.Html, "col-md-4 col-lg-3""><").Count)
+
+        Configura(p, 15, "0")
+        p.Abre("Default.aspx")
+        p.Abre("ComandasDeUnaMesa.aspx")
+        p.Envia("__EVENTTARGET", "ctl00$Contenido$MesasList", "ctl00$Contenido$MesasList", CStr(mesa))
+        Assert.DoesNotContain("<h4 class=""tiempo"">", p.Html)
+        Assert.Contains("<table class=""table""><tr class=""", p.Html)
     End Sub
 
     <Fact>
@@ -47,7 +59,7 @@ Public Class PantallasTests
         p.Abre("Configuracion.aspx")
         p.Envia("Cajas", CStr(mesa), "Grupos", "2", "encabezadoCompacto", "on", "Guardar", "Guardar")
         p.Abre("Default.aspx")
-        Assert.Contains("<p class=""rojo"">M:T" & mesa & ",Ana López,1m</p>", p.Html)
+        Assert.Contains("<p class=""rojo"">M:T" & mesa & ",Ana L&#243;pez,1m</p>", p.Html)
     End Sub
 
     <Fact>
@@ -103,6 +115,10 @@ Public Class PantallasTests
         p.Actualiza(0, "Aviso", 0, 0)
         Assert.IsType(Of DateTime)(Consulta("SELECT Servida FROM Comandas WHERE IdComanda = @p0", num + 2))
         Assert.IsType(Of DBNull)(Consulta("SELECT Servida FROM Comandas WHERE IdComanda = @p0", num + 1))
+        p.Abre("ProductosNoMonitoreados.aspx")
+        p.Envia("Productos", Nothing, "GuardaPNM", "Guardar")
+        Assert.Contains("Productos actualizados correctamente !!!", p.Html)
+        Assert.Equal(0, CInt(Consulta("SELECT COUNT(*) FROM Comanderas_ProductosNoMonitoreados")))
     End Sub
 
     <Fact>
