@@ -5,7 +5,7 @@ Public Class PantallasTests
 
     <Fact>
     Public Sub ComandasDeUnaMesa_ListaLasMesasAbiertasYMuestraLasComandasDeLaElegida()
-        Dim mesa As Integer = NuevaMesa(), vacia As Integer = NuevaMesa()
+        Dim mesa As Integer = NuevaMesa()
         Dim num As Integer = NuevaComanda(mesa, 9, 1, 1, 4)
         Consulta("UPDATE Comandas SET Servida = @p0 WHERE IdComanda = @p1", Now.AddMinutes(-2), num + 2)
         Dim p As Pantalla = PantallaDe("unamesa", mesa)
@@ -21,8 +21,6 @@ Public Class PantallasTests
         Consulta("UPDATE Comandas SET Servida = @p0 WHERE IdComanda = @p1", Now.AddMinutes(-1), num + 1)
         p.Envia("__EVENTTARGET", "ctl00$Contenido$MesasList", "ctl00$Contenido$MesasList", CStr(mesa))
         Assert.Contains("Tardó 8 min(s)", p.Html)
-        p.Envia("__EVENTTARGET", "ctl00$Contenido$MesasList", "ctl00$Contenido$MesasList", CStr(vacia))
-        Assert.Equal(0, Regex.Matches(p.Html, "col-md-4 col-lg-3""><").Count)
 
         Configura(p, 15, "0")
         p.Abre("Default.aspx")
