@@ -55,11 +55,9 @@ Public Class ComanderaClass
             cmd.Connection = conn
             conn.Open()
 
-            ' Errors are swallowed, so a failure here leaves the tables missing without any
-            ' notice.
             cmd.ExecuteNonQuery()
         Catch ex As Exception
-
+            Throw
         Finally
             conn.Close()
         End Try

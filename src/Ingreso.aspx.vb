@@ -35,80 +35,84 @@ Public Class Ingreso
         Dim permisosFuncionesUsuario(10000) As Integer
         Dim parametrosGeneral(10000) As String
         Dim laCaja As Integer = 0
+        Dim queryRes As Integer = 0
+        Dim configTems As String()
 
-        cn.Open()
-        cmd.CommandText = "SELECT * FROM vPermisos WHERE (Inactivo = 0 OR Inactivo IS NULL) AND DecryptByPassPhrase(@Frase, PassEncriptado) = @Password"
-        cmd.Parameters.Add("@Frase", SqlDbType.VarChar).Value = LaFraseDeEmpleados
-        cmd.Parameters.Add("@Password", SqlDbType.VarChar).Value = Password.Text
-        sqlLector = cmd.ExecuteReader()
-        If (sqlLector.HasRows) Then
-            While (sqlLector.Read())
-                idL = CInt(sqlLector("IdEmpleado"))
-                nombreL = sqlLector("Nombre") & " " & sqlLector("Apellidos")
-                permisosFuncionesUsuario(CInt(sqlLector("IdFuncion"))) = CInt(sqlLector("Permitido"))
-            End While
-        End If
-        sqlLector.Close()
-        cmd.Parameters.Clear()
-
-        cmd.CommandText = "SELECT * FROM Parametros"
-        sqlLector = cmd.ExecuteReader()
-        If (sqlLector.HasRows) Then
-            Dim index As Integer
-            Dim valorTmp As String
-            While (sqlLector.Read())
-                valorTmp = ""
-                If (Not IsDBNull(sqlLector("Valor"))) Then
-                    valorTmp = CStr(sqlLector("Valor"))
-                End If
-                index = CInt(sqlLector("IdParametro"))
-                parametrosGeneral(index) = valorTmp
-            End While
-        End If
-        sqlLector.Close()
-
-        'Lee cual caja es
-        cmd.CommandText = "SELECT * FROM Cajas WHERE Descripcion = '" & My.Computer.Name & "' "
         Try
+            cn.Open()
+            cmd.CommandText = "SELECT * FROM vPermisos WHERE (Inactivo = 0 OR Inactivo IS NULL) AND DecryptByPassPhrase(@Frase, PassEncriptado) = @Password"
+            cmd.Parameters.Add("@Frase", SqlDbType.VarChar).Value = LaFraseDeEmpleados
+            cmd.Parameters.Add("@Password", SqlDbType.VarChar).Value = Password.Text
             sqlLector = cmd.ExecuteReader()
             If (sqlLector.HasRows) Then
                 While (sqlLector.Read())
-                    laCaja = CInt(sqlLector("IdCaja"))
+                    idL = CInt(sqlLector("IdEmpleado"))
+                    nombreL = sqlLector("Nombre") & " " & sqlLector("Apellidos")
+                    permisosFuncionesUsuario(CInt(sqlLector("IdFuncion"))) = CInt(sqlLector("Permitido"))
                 End While
             End If
             sqlLector.Close()
-        Catch ex As Exception
+            cmd.Parameters.Clear()
+
+            cmd.CommandText = "SELECT * FROM Parametros"
+            sqlLector = cmd.ExecuteReader()
+            If (sqlLector.HasRows) Then
+                Dim index As Integer
+                Dim valorTmp As String
+                While (sqlLector.Read())
+                    valorTmp = ""
+                    If (Not IsDBNull(sqlLector("Valor"))) Then
+                        valorTmp = CStr(sqlLector("Valor"))
+                    End If
+                    index = CInt(sqlLector("IdParametro"))
+                    parametrosGeneral(index) = valorTmp
+                End While
+            End If
             sqlLector.Close()
-        End Try
+
+            'Lee cual caja es
+            cmd.CommandText = "SELECT * FROM Cajas WHERE Descripcion = '" & My.Computer.Name & "' "
+            Try
+                sqlLector = cmd.ExecuteReader()
+                If (sqlLector.HasRows) Then
+                    While (sqlLector.Read())
+                        laCaja = CInt(sqlLector("IdCaja"))
+                    End While
+                End If
+                sqlLector.Close()
+            Catch ex As Exception
+                sqlLector.Close()
+            End Try
 
 
-        'Lee si el campo EnProduccion existe
-        Dim resSelComandasGetAddEnProduccion As String = "SELECT COUNT(*) FROM sys.columns 
+            'Lee si el campo EnProduccion existe
+            Dim resSelComandasGetAddEnProduccion As String = "SELECT COUNT(*) FROM sys.columns 
           WHERE Name = N'EnProduccion'
           AND Object_ID = Object_ID(N'Comandas')"
-        Dim queryRes As Integer = 0
-        cmd.CommandText = resSelComandasGetAddEnProduccion
-        Try
-            queryRes = CInt(cmd.ExecuteScalar())
-        Catch ex As Exception
-            queryRes = 0
+            cmd.CommandText = resSelComandasGetAddEnProduccion
+            Try
+                queryRes = CInt(cmd.ExecuteScalar())
+            Catch ex As Exception
+                queryRes = 0
+            End Try
+
+            Dim cc As New ComanderaClass
+            Dim elIP As String = ""
+            If (Request.Cookies("WBUUID") IsNot Nothing) Then
+                elIP = Request.Cookies("WBUUID").Value
+            End If
+
+            configTems = cc.LeeConfiguracion(elIP)
+
+            cmd.CommandText = "DELETE Comanderas_ComandasTerminadas WHERE DATEDIFF(hh,Terminada,GETDATE()) >= " & configTems(29)
+            Try
+                cmd.ExecuteNonQuery()
+            Catch ex As Exception
+            End Try
+
+        Finally
+            cn.Close()
         End Try
-
-        Dim cc As New ComanderaClass
-        Dim elIP As String = ""
-        If (Request.Cookies("WBUUID") IsNot Nothing) Then
-            elIP = Request.Cookies("WBUUID").Value
-        End If
-
-        Dim configTems As String() = cc.LeeConfiguracion(elIP)
-
-        cmd.CommandText = "DELETE Comanderas_ComandasTerminadas WHERE DATEDIFF(hh,Terminada,GETDATE()) >= " & configTems(29)
-        Try
-            cmd.ExecuteNonQuery()
-        Catch ex As Exception
-        End Try
-
-        cn.Close()
 
         If (idL > 0) Then
             Session.Contents.RemoveAll()
