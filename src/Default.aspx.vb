@@ -20,10 +20,6 @@ Public Class _Default
             My.Settings.Save()
         End If
 
-        Dim arrVariables(5000) As Integer
-
-        Dim MisPermisos() As Integer = cc.ChecaSeguridadEmpleado
-
         Dim Parametros() As String = cc.LeeConfiguracion(WBUUID)
 
         If Parametros.Count = 0 Then
@@ -38,11 +34,11 @@ Public Class _Default
 
     End Sub
     Function LeeComandasNueva(Optional idMesa As Integer = 0) As String
+        Dim NumComandaTmp As Integer = -1
         Dim IdMesaTmp As Integer = -1
-        Dim MesaStatusTmp As Integer = -1
         Dim NumComandaNum As Integer = 0
         Dim IdMesaNum As Integer = 0
-        Dim cuentaProd As Integer = 0
+        Dim TiempoTmp As Integer = 0
         Dim TiempoActual As Integer = 0
         Dim qvModificadores As String = ""
 
@@ -54,9 +50,9 @@ Public Class _Default
         Dim NuevaCnx As New SqlClient.SqlConnection
         Dim NuevoCmd As New SqlClient.SqlCommand
         Dim AvisosCmd As New SqlClient.SqlCommand
-        Dim AltoComandas As String = ""
+        Dim htmlComandas As String = ""
 
-        Dim ElTiempo As String = ""
+        Dim clasesTarde As String = ""
 
         Dim Columnas As String = "3"
         Dim ColumnasTmp As Integer = 3
@@ -141,10 +137,10 @@ Public Class _Default
         NuevoCmd.Connection = NuevaCnx
         AvisosCmd.Connection = NuevaCnx
 
-        Dim queDiceBot As String = ""
-        Dim queDiceTop As String = ""
+        Dim encabezadoComanda As String = ""
+        Dim tablaDeUnTiempo As String = ""
         Dim Alerta As String = ""
-        Dim TiempoTransc As String = ""
+        Dim estiloComandaServida As String = ""
 
 
         Dim hayAviso As Boolean = False
@@ -168,7 +164,7 @@ Public Class _Default
                     dr2 = AvisosCmd.ExecuteReader
                     If dr2.HasRows Then
                         While dr2.Read
-                            AltoComandas &= "<div class=""text-center col-sm-12 col-md-4 col-lg-" & Columnas & """>
+                            htmlComandas &= "<div class=""text-center col-sm-12 col-md-4 col-lg-" & Columnas & """>
                                                 <div class=""unaviso"" idaviso=""" & dr2("IdAvisoKDS") & """>
                                                 <h4>" & Server.HtmlEncode(dr2("Mensaje").ToString()) & "</h4><p>Leído a las: " & Now.ToLongTimeString & "</div></div>"
                         End While
@@ -178,7 +174,7 @@ Public Class _Default
                     If dr2 IsNot Nothing Then dr2.Close()
                 End Try
 
-                If AltoComandas.Length > 0 Then AltoComandas = "<div class=""row"" style=""padding-left: 15px; padding-right: 15px;"">" & AltoComandas & "</div>"
+                If htmlComandas.Length > 0 Then htmlComandas = "<div class=""row"" style=""padding-left: 15px; padding-right: 15px;"">" & htmlComandas & "</div>"
             End If
 
 
@@ -205,30 +201,30 @@ Public Class _Default
                         hayAviso = True
                     End If
 
-                    If Not (IdMesaTmp = NumComandaNum And MesaStatusTmp = IdMesaNum) Then
+                    If Not (NumComandaTmp = NumComandaNum And IdMesaTmp = IdMesaNum) Then
 
-                        If IdMesaTmp <> NumComandaNum Then
-                            IdMesaTmp = dr1("NumComanda")
-                            cuentaProd = 0
+                        If NumComandaTmp <> NumComandaNum Then
+                            NumComandaTmp = dr1("NumComanda")
+                            TiempoTmp = 0
                         End If
-                        If MesaStatusTmp <> IdMesaNum Then
-                            MesaStatusTmp = dr1("IdMesa")
-                            cuentaProd = 0
+                        If IdMesaTmp <> IdMesaNum Then
+                            IdMesaTmp = dr1("IdMesa")
+                            TiempoTmp = 0
                         End If
 
                         If TiempoActual > minEnRojo Then
-                            ElTiempo = " tarde"
+                            clasesTarde = " tarde"
                             Alerta = "rojo"
                         ElseIf TiempoActual > minEnAmarillo Then
-                            ElTiempo = " alerta"
+                            clasesTarde = " alerta"
                             Alerta = "amarillo"
                         Else
-                            ElTiempo = ""
+                            clasesTarde = ""
                             Alerta = ""
                         End If
 
                         Try
-                            If Not IsDBNull(dr1("EnProduccion")) Then ElTiempo &= " enProduccion"
+                            If Not IsDBNull(dr1("EnProduccion")) Then clasesTarde &= " enProduccion"
 
                         Catch ex As Exception
 
@@ -236,15 +232,15 @@ Public Class _Default
 
 
                         If Primera And GuardaTerminada Then 'cierra la comanda anterior y la agrega al string
-                            queDiceTop = ""
-                            queDiceBot = ""
+                            tablaDeUnTiempo = ""
+                            encabezadoComanda = ""
                         Else
-                            If queDiceTop.Length > 0 Then queDiceTop &= "</table>"
-                            ColObj.Add(queDiceBot + queDiceTop & "</div>")
-                            queDiceTop = ""
+                            If tablaDeUnTiempo.Length > 0 Then tablaDeUnTiempo &= "</table>"
+                            ColObj.Add(encabezadoComanda + tablaDeUnTiempo & "</div>")
+                            tablaDeUnTiempo = ""
                         End If
 
-                        queDiceBot = "<div idmesa=""" & dr1("IdMesa") & """ comanda=""" & IdMesaTmp & """ class=""unaComanda" & ElTiempo & """>"
+                        encabezadoComanda = "<div idmesa=""" & dr1("IdMesa") & """ comanda=""" & NumComandaTmp & """ class=""unaComanda" & clasesTarde & """>"
                         GuardaTerminada = True
                         If Parametros(28) = "1" Then
                             GuardaTerminada = CTAdapter.ScalarQueryComandaTerminada(CInt(dr1("IdMesa")), CInt(dr1("NumComanda"))) = 0
@@ -254,7 +250,7 @@ Public Class _Default
                         If Parametros(23) = "1" Then
                             Try
                                 If IsDBNull(dr1("EnProduccion")) Then
-                                    queDiceBot &= "<h4><button name=""aProduccion"" class=""btn btn-primary"">A Producción</button></h4>"
+                                    encabezadoComanda &= "<h4><button name=""aProduccion"" class=""btn btn-primary"">A Producción</button></h4>"
                                 End If
                             Catch ex As Exception
 
@@ -263,50 +259,50 @@ Public Class _Default
 
 
                         If Parametros(28) = "1" And Not GuardaTerminada Then
-                            queDiceBot &= "<h4 class=""terminada"" name=""terminar"">Terminar</h4>"
+                            encabezadoComanda &= "<h4 class=""terminada"" name=""terminar"">Terminar</h4>"
                         End If
 
 
-                        queDiceBot &= "<div comandaTerminada=""" & GuardaTerminada & """ idmesa=""" & dr1("IdMesa") & """ numComanda=""" & dr1("NumComanda") & """ class=""encabezado"">"
+                        encabezadoComanda &= "<div comandaTerminada=""" & GuardaTerminada & """ idmesa=""" & dr1("IdMesa") & """ numComanda=""" & dr1("NumComanda") & """ class=""encabezado"">"
                         If Parametros(27) = "1" Then
-                            queDiceBot &= "<p class=""" & Alerta & """>M:" & Server.HtmlEncode(dr1("Mesa").ToString()) & "," & Server.HtmlEncode(Left(dr1("Empleado").ToString, 15)) & "," & (TiempoActual / 60).ToString("##") & "m</p>"
+                            encabezadoComanda &= "<p class=""" & Alerta & """>M:" & Server.HtmlEncode(dr1("Mesa").ToString()) & "," & Server.HtmlEncode(Left(dr1("Empleado").ToString, 15)) & "," & (TiempoActual / 60).ToString("##") & "m</p>"
                         Else
 
                             If Parametros(12) = "1" Then
-                                queDiceBot &= "<h3>Mesa " & Server.HtmlEncode(dr1("Mesa").ToString()) & "</h3>"
+                                encabezadoComanda &= "<h3>Mesa " & Server.HtmlEncode(dr1("Mesa").ToString()) & "</h3>"
                             End If
 
                             If Parametros(13) = "1" Then
-                                queDiceBot &= "<h3>Comanda No. " & dr1("NumComanda") & "</h3>"
+                                encabezadoComanda &= "<h3>Comanda No. " & dr1("NumComanda") & "</h3>"
                             End If
 
                             If Parametros(14) = "1" Then
-                                queDiceBot &= "<h4>" & Server.HtmlEncode(dr1("Empleado").ToString()) & "</h4>"
+                                encabezadoComanda &= "<h4>" & Server.HtmlEncode(dr1("Empleado").ToString()) & "</h4>"
                             End If
 
-                            queDiceBot &= "<h4>" & CDate(dr1("Enviada")).ToString("MMMM dd") & " " & CDate(dr1("Enviada")).ToString("HH:mm") & "</h4>"
+                            encabezadoComanda &= "<h4>" & CDate(dr1("Enviada")).ToString("MMMM dd") & " " & CDate(dr1("Enviada")).ToString("HH:mm") & "</h4>"
 
                             If Parametros(28) = "0" Or GuardaTerminada Then
-                                queDiceBot &= "<h4 class=""" & Alerta & """>Lleva " & (TiempoActual / 60).ToString("##") & " min(s)</h4>"
+                                encabezadoComanda &= "<h4 class=""" & Alerta & """>Lleva " & (TiempoActual / 60).ToString("##") & " min(s)</h4>"
                             End If
 
                             If Not IsDBNull(dr1("NumCheque")) Then
                                 If dr1("NumCheque") <> 0 Then
-                                    queDiceBot &= "<h4>Cheque no. " & dr1("NumCheque") & "</h4>"
+                                    encabezadoComanda &= "<h4>Cheque no. " & dr1("NumCheque") & "</h4>"
                                 End If
                             End If
                         End If
 
 
                         If dr1("StatusMesa") = 2 Then
-                            queDiceBot &= "<h4 class=""pagada"">*** Pagada ***</h4>"
+                            encabezadoComanda &= "<h4 class=""pagada"">*** Pagada ***</h4>"
                         End If
 
 
-                        queDiceBot &= "</div>" 'cierra encabezado
+                        encabezadoComanda &= "</div>" 'cierra encabezado
 
                         'hay que mover los tiempos una vez que se está haciendo tabla nueva;
-                        cuentaProd = 0
+                        TiempoTmp = 0
                         Primera = True
                     End If
 
@@ -317,17 +313,17 @@ Public Class _Default
                             TiempoActual = dr1("Tiempo")
                         End If
 
-                        If cuentaProd <> TiempoActual And Parametros(15) = 1 Then   'si parametros(15)=1 agrupa por tiempo
-                            cuentaProd = CInt(dr1("Tiempo"))
-                            If queDiceTop.Length > 0 Then queDiceTop &= "</table>"
-                            queDiceTop &= "<h4 class=""tiempo"">Tiempo " & cuentaProd & "</h4><table class=""table"">"
-                        ElseIf queDiceTop.Length = 0 Then
-                            queDiceTop = "<table class=""table"">"
+                        If TiempoTmp <> TiempoActual And Parametros(15) = 1 Then   'si parametros(15)=1 agrupa por tiempo
+                            TiempoTmp = CInt(dr1("Tiempo"))
+                            If tablaDeUnTiempo.Length > 0 Then tablaDeUnTiempo &= "</table>"
+                            tablaDeUnTiempo &= "<h4 class=""tiempo"">Tiempo " & TiempoTmp & "</h4><table class=""table"">"
+                        ElseIf tablaDeUnTiempo.Length = 0 Then
+                            tablaDeUnTiempo = "<table class=""table"">"
                         End If
 
-                        TiempoTransc = ""
+                        estiloComandaServida = ""
                         If Not IsDBNull(dr1("Servida")) Then
-                            TiempoTransc = "servido"
+                            estiloComandaServida = "servido"
                         End If
 
                         qvModificadores = ""
@@ -339,12 +335,12 @@ Public Class _Default
                             End If
                         End If
 
-                        queDiceTop &= "<tr class=""" & TiempoTransc & """><td>" & dr1("Cantidad") & "</td>" &
+                        tablaDeUnTiempo &= "<tr class=""" & estiloComandaServida & """><td>" & dr1("Cantidad") & "</td>" &
                                                 "<td idComanda=""" & dr1("IdComanda") & """>" & Server.HtmlEncode(dr1("NomProducto").ToString())
 
-                        If qvModificadores.Length > 0 Then queDiceTop &= "<br>" + qvModificadores
+                        If qvModificadores.Length > 0 Then tablaDeUnTiempo &= "<br>" + qvModificadores
 
-                        queDiceTop &= "</td></tr>"
+                        tablaDeUnTiempo &= "</td></tr>"
 
 
                         If IsDBNull(dr1("Servida")) Then Primera = False
@@ -357,15 +353,15 @@ Public Class _Default
 
                 End While
 
-                queDiceTop &= "</table>"
+                tablaDeUnTiempo &= "</table>"
 
                 If Not Primera Or Not GuardaTerminada Then
-                    ColObj.Add(queDiceBot + queDiceTop + "</div>")
+                    ColObj.Add(encabezadoComanda + tablaDeUnTiempo + "</div>")
                 End If
 
                 If Parametros(21) = "1" Then
                     For Each q As String In ColObj
-                        AltoComandas &= "<div class=""col-sm-12 col-md-4 col-lg-" + Columnas & """>" & q & "</div>"
+                        htmlComandas &= "<div class=""col-sm-12 col-md-4 col-lg-" + Columnas & """>" & q & "</div>"
                     Next
 
                 Else
@@ -391,20 +387,20 @@ Public Class _Default
                     Next
 
                     For cuantasCol As Integer = 0 To ColumnasTmp - 1
-                        AltoComandas &= "<div class=""col-sm-12 col-md-" + Columnas & " col-lg-" & Columnas & """><div class=""row"" style=""margin-right: 0px;"">" & arrColumnas(cuantasCol) & "</div></div>"
+                        htmlComandas &= "<div class=""col-sm-12 col-md-" + Columnas & " col-lg-" & Columnas & """><div class=""row"" style=""margin-right: 0px;"">" & arrColumnas(cuantasCol) & "</div></div>"
                     Next
 
 
                 End If
 
-                AltoComandas &= "
+                htmlComandas &= "
 <script>
 setInterval(function() { location.reload(); }, " & minEnVerde * 1000 & ");
 "
-                AltoComandas &= vbCrLf & "var cuantoFalta = " & minEnVerde & "; " & vbCrLf
+                htmlComandas &= vbCrLf & "var cuantoFalta = " & minEnVerde & "; " & vbCrLf
 
                 If hayAviso Then
-                    AltoComandas &= "var avisa = true;" & vbCrLf
+                    htmlComandas &= "var avisa = true;" & vbCrLf
                 End If
 
                 comandasMismaAltura = IIf(Parametros(21) = "1", "true", "false")
@@ -412,18 +408,18 @@ setInterval(function() { location.reload(); }, " & minEnVerde * 1000 & ");
                 retieneComandasTerminadas = Parametros(29)
 
 
-                AltoComandas &= "</script>"
+                htmlComandas &= "</script>"
 
             End Using
 
         Catch ex As Exception
-            AltoComandas &= "<p class=""text-danger"">Error al leer las comandas: " & Server.HtmlEncode(ex.Message) & "</p>"
+            htmlComandas &= "<p class=""text-danger"">Error al leer las comandas: " & Server.HtmlEncode(ex.Message) & "</p>"
         Finally
             If NuevaCnx.State = ConnectionState.Open Then
                 NuevaCnx.Close()
             End If
         End Try
 
-        Return AltoComandas
+        Return htmlComandas
     End Function
 End Class
