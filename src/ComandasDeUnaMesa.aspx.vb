@@ -33,7 +33,6 @@ Public Class ComandasDeUnaMesa
         Else
             If MesasList.SelectedValue IsNot Nothing Then
                 If MesasList.SelectedValue <> "0" Then
-                    Dim Ordenes As New _Default
                     LasComandas.InnerHtml = LeeComandasDeMesa(MesasList.SelectedValue)
                 End If
             End If
@@ -94,7 +93,6 @@ Public Class ComandasDeUnaMesa
 
             Dim Conexion As New SqlConnection()
             Dim Comando As New SqlCommand()
-            Dim _Row As SqlDataReader = Nothing
 
             Conexion.ConnectionString = My.Settings.InfocajaConnectionString
             Comando.CommandType = CommandType.Text
@@ -114,29 +112,28 @@ Public Class ComandasDeUnaMesa
             Comando.Connection = Conexion
 
             Dim clasesTarde As String = ""
-            Dim estilo1 As String = ""
-            Dim estiloComandas As String = ""
+            Dim alerta As String = ""
+            Dim htmlComandas As String = ""
             Dim hayComandas As Boolean = False
-            Dim tiempoEnQue As String = "3"
+            Dim anchoColumna As String = "3"
             Dim columnasEn As Integer = 3
-            Dim menos As String = ""
+            Dim prefijoTiempo As String = ""
 
-            ' Column count for the layout. tiempoEnQue is the Bootstrap width per column, e.g. 3
+            ' Column count for the layout. anchoColumna is the Bootstrap width per column, e.g. 3
             ' columns gives floor(12/3) = 4 and 5 gives floor(12/5) = 2.
             If parametros(22).Length > 0 Then
                 If IsNumeric(parametros(22)) Then
                     columnasEn = CInt(parametros(22))
-                    tiempoEnQue = Math.Floor(12 / CInt(parametros(22)))
+                    anchoColumna = Math.Floor(12 / CInt(parametros(22)))
                 End If
             End If
 
             Try
                 Conexion.Open()
-                _Row = Comando.ExecuteReader()
-                Dim col As Integer = 1
-                Dim cols As New List(Of String)
+                Dim numColumna As Integer = 1
+                Dim bloquesComanda As New List(Of String)
 
-                Using reader As SqlClient.SqlDataReader = _Row
+                Using reader As SqlClient.SqlDataReader = Comando.ExecuteReader()
 
                     While reader.Read()
                         numComanda = 0
@@ -153,10 +150,10 @@ Public Class ComandasDeUnaMesa
                         ' A null Servida means the item is still pending, so elapsed time runs to
                         ' now. Otherwise it is the time taken from sending to serving.
                         If IsDBNull(reader("Servida")) Then
-                            menos = "Lleva "
+                            prefijoTiempo = "Lleva "
                             tiempoEnServir = CInt(DateDiff(DateInterval.Second, CDate(reader("Enviada")), Now))
                         Else
-                            menos = "Tardó "
+                            prefijoTiempo = "Tardó "
                             tiempoEnServir = CInt(DateDiff(DateInterval.Second, CDate(reader("Enviada")), CDate(reader("Servida"))))
                         End If
 
@@ -183,13 +180,13 @@ Public Class ComandasDeUnaMesa
                             ' s gives "tarde".
                             If tiempoEnServir > tiempoTarde Then
                                 clasesTarde = " tarde"
-                                estilo1 = "rojo"
+                                alerta = "rojo"
                             ElseIf tiempoEnServir > tiempoAviso Then
                                 clasesTarde = " alerta"
-                                estilo1 = "amarillo"
+                                alerta = "amarillo"
                             Else
                                 clasesTarde = ""
-                                estilo1 = ""
+                                alerta = ""
                             End If
 
                             Try
@@ -205,7 +202,7 @@ Public Class ComandasDeUnaMesa
                             If tablaDeUnTiempo.Length > 0 Then
                                 tablaDeUnTiempo &= "</table>"
                             End If
-                            If encabezadoComanda.Length > 0 Then cols.Add(encabezadoComanda & tablaDeUnTiempo & "</div>")
+                            If encabezadoComanda.Length > 0 Then bloquesComanda.Add(encabezadoComanda & tablaDeUnTiempo & "</div>")
                             tablaDeUnTiempo = ""
 
 
@@ -218,7 +215,7 @@ Public Class ComandasDeUnaMesa
                             If parametros(27) = "1" Then
                                 ' The "##" format prints nothing for zero and rounds otherwise: 20
                                 ' s gives "", 90 s gives "2".
-                                encabezadoComanda &= "<p class=""" & estilo1 & """>M:" & Server.HtmlEncode(reader("Mesa").ToString()) & "," & Server.HtmlEncode(Left(reader("Empleado").ToString, 15)) & "," & (tiempoEnServir / 60).ToString("##") & "m</p>"
+                                encabezadoComanda &= "<p class=""" & alerta & """>M:" & Server.HtmlEncode(reader("Mesa").ToString()) & "," & Server.HtmlEncode(Left(reader("Empleado").ToString, 15)) & "," & (tiempoEnServir / 60).ToString("##") & "m</p>"
                             Else
 
 
@@ -235,7 +232,7 @@ Public Class ComandasDeUnaMesa
 
                                 encabezadoComanda &= "<h4>" & CDate(reader("Enviada")).ToString("MMMM dd") & " " & CDate(reader("Enviada")).ToString("HH:mm") & "</h4>"
 
-                                encabezadoComanda &= "<h4 class=""" & estilo1 & """>" & menos & (tiempoEnServir / 60).ToString("##") & " min(s)</h4>"
+                                encabezadoComanda &= "<h4 class=""" & alerta & """>" & prefijoTiempo & (tiempoEnServir / 60).ToString("##") & " min(s)</h4>"
 
                                 If Not IsDBNull(reader("NumCheque")) Then
                                     If reader("NumCheque") <> 0 Then
@@ -304,55 +301,55 @@ Public Class ComandasDeUnaMesa
                     ' The last order is never closed inside the loop, so its table and block are
                     ' flushed here, when a row was read.
                     tablaDeUnTiempo &= "</table>"
-                    If hayComandas Then cols.Add(encabezadoComanda & tablaDeUnTiempo & "</div>")
+                    If hayComandas Then bloquesComanda.Add(encabezadoComanda & tablaDeUnTiempo & "</div>")
 
                     ' With "1", every order gets its own grid cell. Otherwise orders are dealt
                     ' round-robin into columnasEn stacked columns.
                     If parametros(21) = "1" Then
-                        For Each col_ As String In cols
-                            estiloComandas &= "<div class=""col-sm-12 col-md-4 col-lg-" & tiempoEnQue & """>" & col_ & "</div>"
+                        For Each bloque As String In bloquesComanda
+                            htmlComandas &= "<div class=""col-sm-12 col-md-4 col-lg-" & anchoColumna & """>" & bloque & "</div>"
                         Next
                     Else
                         conteoColumnas = 1
-                        Dim col_ As Integer = 0
-                        Dim cols_ As New List(Of String)
-                        For col = 1 To columnasEn
-                            cols_.Add("")
+                        Dim columna As Integer = 0
+                        Dim columnas As New List(Of String)
+                        For numColumna = 1 To columnasEn
+                            columnas.Add("")
                         Next
-                        For Each col__ As String In cols
+                        For Each bloque As String In bloquesComanda
                             ' Wraps back to the first column. With 3 columns, entries go to
                             ' columns 0,1,2,0,1,2,0.
                             If conteoColumnas > columnasEn Then
-                                col_ = 0
+                                columna = 0
                                 conteoColumnas = 1
                             End If
-                            cols_.Item(col_) &= "<div class=""col-sm-12 col-md-12 col-lg-12"">" & col__ & "</div>"
+                            columnas.Item(columna) &= "<div class=""col-sm-12 col-md-12 col-lg-12"">" & bloque & "</div>"
 
-                            col_ += 1
+                            columna += 1
                             conteoColumnas += 1
                         Next
 
-                        For col = 0 To columnasEn - 1
-                            estiloComandas &= "<div class=""col-sm-12 col-md-" & tiempoEnQue & " col-lg-" & tiempoEnQue & """><div class=""row"" style=""margin-right: 0px;"">" & cols_.Item(col) & "</div></div>"
+                        For numColumna = 0 To columnasEn - 1
+                            htmlComandas &= "<div class=""col-sm-12 col-md-" & anchoColumna & " col-lg-" & anchoColumna & """><div class=""row"" style=""margin-right: 0px;"">" & columnas.Item(numColumna) & "</div></div>"
                         Next
 
                     End If
 
                     ' The page reloads itself, e.g. a setting of 30 gives 30000 ms. "avisa" is
                     ' declared only when at least one row was read.
-                    estiloComandas &= vbCrLf & "<script>" & vbCrLf &
+                    htmlComandas &= vbCrLf & "<script>" & vbCrLf &
                                       "setInterval(function() { location.reload(); }, " & tiempoActualizaPantalla * 1000 & ");" & vbCrLf
                     If hayComandas Then
-                        estiloComandas &= "var avisa = true;" & vbCrLf
+                        htmlComandas &= "var avisa = true;" & vbCrLf
                     End If
                     ' Written as a JavaScript literal so the page markup can read it.
                     Me.comandasMismaAltura = IIf(parametros(21) = "1", "true", "false")
-                    estiloComandas &= "</script>"
+                    htmlComandas &= "</script>"
 
 
                 End Using
             Catch ex As Exception
-                estiloComandas &= "<p class=""text-danger"">Error al leer las comandas: " & Server.HtmlEncode(ex.Message) & "</p>"
+                htmlComandas &= "<p class=""text-danger"">Error al leer las comandas: " & Server.HtmlEncode(ex.Message) & "</p>"
             Finally
                 ' Runs on success or failure, so the connection is not left open when the reader
                 ' throws.
@@ -360,7 +357,7 @@ Public Class ComandasDeUnaMesa
             End Try
 
 
-            resultado = estiloComandas
+            resultado = htmlComandas
 
         End With
         Return resultado
