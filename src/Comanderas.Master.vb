@@ -48,10 +48,10 @@ Public Class Comanderas
             elID = Request.Cookies("WBUUID").Value
         End If
         Dim Appinfocaja As New ComanderaClass
-        Dim deleccion = Appinfocaja.LeeConfiguracion(elID)
+        Dim parametros = Appinfocaja.LeeConfiguracion(elID)
 
         ' Without configuration no statistics are read and the labels keep their markup text.
-        If deleccion.Count() <> 0 Then
+        If parametros.Count() <> 0 Then
             Dim promedio As Double = 0
             Dim maximo As Double = 0
 
@@ -105,8 +105,8 @@ Public Class Comanderas
             Else
 
                 ' Index 3 sets the red limit and index 2 the amber one.
-                Dim yellow As Integer = deleccion(3)
-                Dim orange As Integer = deleccion(2)
+                Dim limiteRojo As Integer = parametros(3)
+                Dim limiteAmarillo As Integer = parametros(2)
 
 
                 promedioLbl.Text = "Promedio: "
@@ -116,9 +116,9 @@ Public Class Comanderas
                     ' Thresholds are divided by 60 before being compared with minute values, so
                     ' 900 becomes 15 minutes. Red is checked first, so amber only shows while
                     ' index 2 is lower than index 3.
-                    If promedio > yellow / 60 Then
+                    If promedio > limiteRojo / 60 Then
                         promedioLbl.ForeColor = Drawing.Color.Red
-                    ElseIf promedio > orange / 60 Then
+                    ElseIf promedio > limiteAmarillo / 60 Then
                         promedioLbl.ForeColor = Drawing.Color.FromArgb(1, Convert.ToInt32("FF", 16), _
                                                                        Convert.ToInt32("C1", 16), _
                                                                        Convert.ToInt32("07", 16))
@@ -130,9 +130,9 @@ Public Class Comanderas
                 maximoLbl.Text = "Máximo: "
                 If maximo <> 0 Then
                     maximoLbl.Text &= maximo & " mins"
-                    If maximo > yellow / 60 Then
+                    If maximo > limiteRojo / 60 Then
                         maximoLbl.ForeColor = Drawing.Color.Red
-                    ElseIf maximo > orange / 60 Then
+                    ElseIf maximo > limiteAmarillo / 60 Then
                         maximoLbl.ForeColor = Drawing.Color.FromArgb(1, Convert.ToInt32("FF", 16), _
                                                                       Convert.ToInt32("C1", 16), _
                                                                       Convert.ToInt32("07", 16))
