@@ -35,8 +35,8 @@ Public Class Ingreso
         Dim permisosFuncionesUsuario(10000) As Integer
         Dim parametrosGeneral(10000) As String
         Dim laCaja As Integer = 0
-        Dim queryRes As Integer = 0
-        Dim configTems As String()
+        Dim tieneElCampoEnProduccion As Integer = 0
+        Dim parametrosPantalla As String()
 
         Try
             cn.Open()
@@ -86,25 +86,24 @@ Public Class Ingreso
 
 
             'Lee si el campo EnProduccion existe
-            Dim resSelComandasGetAddEnProduccion As String = "SELECT COUNT(*) FROM sys.columns 
+            cmd.CommandText = "SELECT COUNT(*) FROM sys.columns 
           WHERE Name = N'EnProduccion'
           AND Object_ID = Object_ID(N'Comandas')"
-            cmd.CommandText = resSelComandasGetAddEnProduccion
             Try
-                queryRes = CInt(cmd.ExecuteScalar())
+                tieneElCampoEnProduccion = CInt(cmd.ExecuteScalar())
             Catch ex As Exception
-                queryRes = 0
+                tieneElCampoEnProduccion = 0
             End Try
 
             Dim cc As New ComanderaClass
-            Dim elIP As String = ""
+            Dim elID As String = ""
             If (Request.Cookies("WBUUID") IsNot Nothing) Then
-                elIP = Request.Cookies("WBUUID").Value
+                elID = Request.Cookies("WBUUID").Value
             End If
 
-            configTems = cc.LeeConfiguracion(elIP)
+            parametrosPantalla = cc.LeeConfiguracion(elID)
 
-            cmd.CommandText = "DELETE Comanderas_ComandasTerminadas WHERE DATEDIFF(hh,Terminada,GETDATE()) >= " & configTems(29)
+            cmd.CommandText = "DELETE Comanderas_ComandasTerminadas WHERE DATEDIFF(hh,Terminada,GETDATE()) >= " & parametrosPantalla(29)
             Try
                 cmd.ExecuteNonQuery()
             Catch ex As Exception
@@ -119,9 +118,9 @@ Public Class Ingreso
             Session("C_IdEmpleado") = idL
             Session("C_NombreCompleto") = nombreL
             Session("C_Permisos") = permisosFuncionesUsuario
-            Session("C_Parametros") = configTems
+            Session("C_Parametros") = parametrosPantalla
             Session("C_Caja") = laCaja
-            Session("C_TieneElCampoEnProduccion") = queryRes
+            Session("C_TieneElCampoEnProduccion") = tieneElCampoEnProduccion
             Session("C_HayNuevaVersion") = VersionPublicada()
             Response.Redirect("Default.aspx")
         Else
