@@ -67,7 +67,6 @@ Public Class ComanderaClass
     Public ReadOnly Property ChecaVersion() As String
         Get
             Dim Actualizacion As String = ""
-            Dim Version As String = My.Settings.Version
             ' If the network is down or the download fails, the server version stays "0.0", which
             ' scores 0, so no update message is shown.
             Dim VersionServidor As String = "0.0"
@@ -137,11 +136,7 @@ Public Class ComanderaClass
             ' Without permissions in the session, the result is a 101-element array of zeros.
             ' Otherwise the session's array is returned as stored, whatever its length.
             Dim Permisos(100) As Integer
-            Dim IdEmpleado As Integer = Nothing
             Permisos(100) = 0
-            If Session("c_IdEmpleado") IsNot Nothing Then
-                IdEmpleado = CInt(Session("c_IdEmpleado"))
-            End If
             If Session("c_Permisos") IsNot Nothing Then
                 Permisos = DirectCast(Session("c_Permisos"), Integer())
             End If

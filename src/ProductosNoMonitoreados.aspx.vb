@@ -16,7 +16,7 @@ Public Class ProductosNoMonitoreados
         Dim losGrupos As String = ""
         Dim elFiltroDeGrupos As String = "<option value=""0"">Todos</option>"
         For Each grupo As ComanderaDataSet.GrupoProductosRow In grupos
-            elFiltroDeGrupos += "<option value=""" & CInt(grupo.IdGrupo) & """>" & Server.HtmlEncode(grupo.NomGrupo) & "</option>"
+            elFiltroDeGrupos += "<option value=""" & grupo.IdGrupo & """>" & Server.HtmlEncode(grupo.NomGrupo) & "</option>"
         Next
         FiltraGrupos.InnerHtml = "<select id=""elGrupo"" class=""form-control"">" & elFiltroDeGrupos & "</select>"
 
@@ -26,7 +26,7 @@ Public Class ProductosNoMonitoreados
         qr.Connection.ConnectionString = "Provider=SQLOLEDB;" & My.Settings.InfocajaConnectionString.Replace("Integrated Security=True", "Integrated Security=SSPI")
         qr.FillByActivos(productos)
         For Each producto As ComanderaDataSet.productosRow In productos.Rows
-            losGrupos += "<div class=""col-sm-12 col-md-3 col-lg-3"" name=""losProductos"" idgrupo=""" & CInt(producto.IdGrupo) & """><div class=""checkbox""><label><input type=""checkbox"" name=""Productos"" value=""" & CInt(producto.IdProducto) & """"
+            losGrupos += "<div class=""col-sm-12 col-md-3 col-lg-3"" name=""losProductos"" idgrupo=""" & producto.IdGrupo & """><div class=""checkbox""><label><input type=""checkbox"" name=""Productos"" value=""" & producto.IdProducto & """"
             If (producto.OrdenEnPantalla = 1) Then
                 losGrupos += " checked "
             End If
